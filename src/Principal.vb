@@ -614,7 +614,7 @@ Module Principal
 
     End Function
 
-    Private Function SQL_SelectParams(Query As String, ParamArray Params() As Object) As DataTable
+    Public Function SQL_SelectParams(Query As String, ParamArray Params() As Object) As DataTable
 
         Dim cmd As New MySqlCommand
         Dim dt As New DataTable
