@@ -31,7 +31,6 @@ Public Class Monitoring
         }
 
         Using Client As New WebClient
-            Client.Encoding = Encoding.UTF8
             Client.Proxy = If(My.Settings.ProxyHTTP, WebRequest.GetSystemWebProxy(), Nothing)
             Client.UploadValues(Url, "POST", Values)
         End Using
