@@ -50,8 +50,8 @@ Public Class Logger
     Private Sub Append(Pattern As String, MessageLevel As TraceLevel, Text As String)
         If MessageLevel > Level Then Return
 
-        Dim FileName = String.Format(Pattern, Date.Now.ToString("yyyyMMdd"))
-        File.AppendAllText(FileName, Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & Text & vbCrLf, Encoding.UTF8)
+        Dim Moment = Date.Now
+        File.AppendAllText(String.Format(Pattern, Moment.ToString("yyyyMMdd")), Moment.ToString("yyyy-MM-dd HH:mm:ss") & " " & Text & vbCrLf, Encoding.UTF8)
     End Sub
 
 End Class
