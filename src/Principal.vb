@@ -112,10 +112,11 @@ Module Principal
             End
         End Try
 
-        'Lecture entetete de fichier
-        FileReaderProduitsUCD.ReadLine() ' Discard first line
+        FileReaderProduitsUCD.Close()
 
+        'Lecture entetete de fichier
         cReaderLine = New StreamReader(p_FileProduitsUCD)
+        cReaderLine.ReadLine() ' Discard first line
 
 
         'Vérifie connexion SQL avant de continuer

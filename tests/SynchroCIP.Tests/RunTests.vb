@@ -20,7 +20,7 @@ Public Class RunTests
     Public Sub VersionZeroMissingFileIsLoggedAndOffIsWarned()
         Dim Dir = NewFolder()
         Directory.CreateDirectory(Path.Combine(Dir, "export", "3400930000011", "1"))
-        File.WriteAllLines(Path.Combine(Dir, "export", "export.csv"), {"9000001;3400930000011;10;100;1;2"})
+        File.WriteAllLines(Path.Combine(Dir, "export", "export.csv"), {"UCD;CIP;blister;box;index;pass", "9000001;3400930000011;10;100;1;2"})
         NewDatabase()
 
         Dim Log = RunMain(Dir)

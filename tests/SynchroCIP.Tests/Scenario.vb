@@ -17,6 +17,7 @@ Public Class Scenario
             Directory.CreateDirectory(Path.Combine(Dir, Folder))
         Next
         File.WriteAllLines(Path.Combine(Dir, "export", "export.csv"), {
+            "UCD;CIP;blister;box;index;pass;;stq;opt",
             "9000001;3400930000011;10;100;1;2",
             "9000002;3400930000022;10;100;1;2",
             "9000003;3400930000033;10;100;2;2;;1;0",
