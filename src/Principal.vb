@@ -634,7 +634,7 @@ Module Principal
 
     End Function
 
-    Private Function SQL_ExecParams(Query As String, ParamArray Params() As Object) As Int32
+    Friend Function SQL_ExecParams(Query As String, ParamArray Params() As Object) As Int32
 
         Dim cmd As New MySqlCommand With {
             .Connection = gConn,

@@ -28,11 +28,7 @@ Module TestData
     End Sub
 
     Public Sub Insert(Table As String, Columns As String, ParamArray Values() As Object)
-        Dim Cmd As New MySqlCommand($"INSERT INTO {Table} ({Columns}) VALUES ({String.Join(",", Values.Select(Function(v, i) "@p" & i))})", gConn)
-        For i = 0 To Values.Length - 1
-            Cmd.Parameters.AddWithValue("@p" & i, Values(i))
-        Next
-        Cmd.ExecuteNonQuery()
+        SQL_ExecParams($"INSERT INTO {Table} ({Columns}) VALUES ({String.Join(",", Values.Select(Function(v, i) "@p" & i))})", Values)
     End Sub
 
     Public Sub InsertUcdCip(Ucd As String, Cip As String, Index As String)
