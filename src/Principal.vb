@@ -63,8 +63,8 @@ Module Principal
         Dim sCip7 As String
         Dim Opt As Int32 = 0
 
+        Dim WarningBuilder As New StringBuilder
         Dim ErrorBuilder As New StringBuilder
-        Dim SuccessBuilder As New StringBuilder
         Dim DeletedBuilder As New StringBuilder
         Dim AddedBuilder As New StringBuilder
 
@@ -212,7 +212,7 @@ Module Principal
                 InfoSQL(sQuery, AffectedLines)
 
                 If AffectedLines > 0 Then
-                    ErrorBuilder.Append(String.Format("Suppression ligne pour dossier manquant CIP:{0} Version:{1}{2}", MyDataLine(1), MyDataLine(4), vbCrLf))
+                    WarningBuilder.Append(String.Format("Suppression ligne pour dossier manquant CIP:{0} Version:{1}{2}", MyDataLine(1), MyDataLine(4), vbCrLf))
                 End If
                 Continue While
             End If
@@ -242,10 +242,10 @@ Module Principal
                     If dt.Rows.Count > 0 Then
                         dtSumRefStock = SQL_SelectParams("SELECT IFNULL(SUM(x_qte), 0) AS total FROM f_stock WHERE x_ref = @p0", dt.Rows(0)("x_ref"))
 
-                        SuccessBuilder.Append(String.Format("CIP: {0} UCD: {1} -> Trouvé {2} ({3}) PK: {4} [{5}]<{6}>(qté: {7}) {8}", MyDataLine(1), sUCD7, line("ucd7"), line("x_ucd"), line("id"), dt.Rows(0)("x_ref"), dt.Rows(0)("x_desig"), dtSumRefStock.Rows(0)("total"), vbCrLf))
+                        ErrorBuilder.Append(String.Format("CIP: {0} UCD: {1} -> Trouvé {2} ({3}) PK: {4} [{5}]<{6}>(qté: {7}) {8}", MyDataLine(1), sUCD7, line("ucd7"), line("x_ucd"), line("id"), dt.Rows(0)("x_ref"), dt.Rows(0)("x_desig"), dtSumRefStock.Rows(0)("total"), vbCrLf))
 
                     Else
-                        ErrorBuilder.Append(String.Format("CIP: {0} UCD: {1} -> Trouvé {2} ({3}) PK: {4} {5}", MyDataLine(1), sUCD7, line("ucd7"), line("x_ucd"), line("id"), vbCrLf))
+                        WarningBuilder.Append(String.Format("CIP: {0} UCD: {1} -> Trouvé {2} ({3}) PK: {4} {5}", MyDataLine(1), sUCD7, line("ucd7"), line("x_ucd"), line("id"), vbCrLf))
                     End If
 
                     sQuery = String.Format("DELETE FROM f_ucd_cip WHERE x_pk={0}", line("id"))
@@ -330,25 +330,25 @@ Module Principal
         End If
 
         ' Verifie qu'il y a des erreurs et integre dans le log
-        If (ErrorBuilder.Length > 0) Then
+        If (WarningBuilder.Length > 0) Then
             Console.WriteLine("======== WARNING ===============")
-            Console.WriteLine(ErrorBuilder.ToString())
+            Console.WriteLine(WarningBuilder.ToString())
             MyLog.FileInfo("======== WARNING ===============", "CPTRENDU")
-            MyLog.FileInfo(ErrorBuilder.ToString(), "CPTRENDU")
+            MyLog.FileInfo(WarningBuilder.ToString(), "CPTRENDU")
             MonitType = "W"
-            MonitText = ErrorBuilder.ToString()
+            MonitText = WarningBuilder.ToString()
 
         End If
 
-        ' This block runs after the warning block, so any SuccessBuilder content replaces the "W"
+        ' This block runs after the warning block, so any ErrorBuilder content replaces the "W"
         ' status and text with "E".
-        If (SuccessBuilder.Length > 0) Then
+        If (ErrorBuilder.Length > 0) Then
             Console.WriteLine("======== ERROR =================")
-            Console.WriteLine(SuccessBuilder.ToString())
+            Console.WriteLine(ErrorBuilder.ToString())
             MyLog.FileInfo("======== ERROR =================", "CPTRENDU")
-            MyLog.FileInfo(SuccessBuilder.ToString(), "CPTRENDU")
+            MyLog.FileInfo(ErrorBuilder.ToString(), "CPTRENDU")
             MonitType = "E"
-            MonitText = SuccessBuilder.ToString()
+            MonitText = ErrorBuilder.ToString()
         End If
 
         Console.WriteLine("================================")
