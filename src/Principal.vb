@@ -77,7 +77,7 @@ Module Principal
         Dim UpperFolderFilesUCD As String
         Dim UpperFolderOF As String
         Dim MyScanFolderPath As String
-        Dim stp2 As String
+        Dim MyScanFolderPathOF As String
         Dim AlreadyAsked As Boolean
 
         Dim MySqlSynchroUser As String = "SYNCHROCIP"
@@ -196,14 +196,14 @@ Module Principal
 
             InfoSQL("Produit " & sUCD7 & " / " & sCip7)
 
-            ' Scan folder path: export folder, then CIP, then index. stp2 uses the same subpath
-            ' under the parent of CheminBac.
+            ' Scan folder path: export folder, then CIP, then index. MyScanFolderPathOF uses the same
+            ' subpath under the parent of CheminBac.
             MyScanFolderPath = Path.Combine(UpperFolderFilesUCD, MyDataLine(1), MyDataLine(4))
-            stp2 = Path.Combine(UpperFolderOF, MyDataLine(1), MyDataLine(4))
+            MyScanFolderPathOF = Path.Combine(UpperFolderOF, MyDataLine(1), MyDataLine(4))
 
 
             'Vérifie si le dossier existe
-            If Not (Directory.Exists(MyScanFolderPath) Or Directory.Exists(stp2) Or AlreadyAsked) Then
+            If Not (Directory.Exists(MyScanFolderPath) Or Directory.Exists(MyScanFolderPathOF) Or AlreadyAsked) Then
                 'Si l'image du dossier n'existe pas alors delete l'ucd cip correspondante
                 sQuery = String.Format("DELETE FROM f_ucd_cip WHERE x_cip='{0}' AND x_index_dossier='{1}'", MyDataLine(1), MyDataLine(4))
 
