@@ -60,7 +60,7 @@ Module Principal
         Dim sQuery As String
         Dim sUCD7 As String
         Dim sUCD13 As String
-        Dim sCip7 As String
+        Dim sCip As String
         Dim Opt As Int32 = 0
 
         Dim WarningBuilder As New StringBuilder
@@ -192,9 +192,9 @@ Module Principal
 
             'enseigne le tableau de chaines de caracteres avec les donnees
             sUCD7 = MyDataLine(0)
-            sCip7 = MyDataLine(1)
+            sCip = MyDataLine(1)
 
-            InfoSQL("Produit " & sUCD7 & " / " & sCip7)
+            InfoSQL("Produit " & sUCD7 & " / " & sCip)
 
             ' Scan folder path: export folder, then CIP, then index. MyScanFolderPathOF uses the same
             ' subpath under the parent of CheminBac.
@@ -219,7 +219,7 @@ Module Principal
 
 
             'Contrôle si il y a des CIP/UCD désynchro
-            dtPK = SQL_SelectParams("SELECT x_pk as id, if(LENGTH(x_ucd) > 7, left(right(x_ucd, 8), 7), x_ucd) AS ucd7, x_ucd  FROM f_ucd_cip  WHERE x_cip = @p0 AND x_index_dossier > 0", sCip7)
+            dtPK = SQL_SelectParams("SELECT x_pk as id, if(LENGTH(x_ucd) > 7, left(right(x_ucd, 8), 7), x_ucd) AS ucd7, x_ucd  FROM f_ucd_cip  WHERE x_cip = @p0 AND x_index_dossier > 0", sCip)
 
             ' Nous utilisons les 7 chiffres de l'UCD apres les 5 premiers caracteres, sauf si l'UCD fournie est en 7 caracteres
             ' Dans le cas o' l'UCD est un DATAMATRIX
