@@ -514,20 +514,17 @@ Module Principal
             ' With MySQL's default escaping, '\\' stores a single backslash, giving the tree path
             ' "Monitoring\Nom du serveur".
             Dim MyQuery = "INSERT INTO f_config (x_poste, x_cle, x_prop, x_type, x_val, x_lib_tree, x_chp_type, x_chp_info, x_ordre) VALUES ('TOUS','cfg','k_eco_monitoring_serveur','C','Serveur_1','Monitoring\\Nom du serveur','reg','K', 903);"
-            Dim UCDReturnedCount = 0
-            SQL_Insert(MyQuery, UCDReturnedCount)
+            SQL_Insert(MyQuery)
         End If
 
         If SQL_Select("SELECT x_pk FROM f_config WHERE x_poste = 'TOUS' AND x_cle = 'cfg' AND x_prop = 'k_synchrocip_date';").Rows.Count = 0 Then
             Dim MyQuery = "INSERT INTO f_config (x_poste, x_cle, x_prop, x_type, x_val, x_lib_tree, x_chp_type, x_chp_info, x_ordre) VALUES ('TOUS','cfg','k_synchrocip_date','C','0000-00-00 00:00:00','SynchroCIP\\Date dernière synchro','reg','K', 910);"
-            Dim UCDReturnedCount = 0
-            SQL_Insert(MyQuery, UCDReturnedCount)
+            SQL_Insert(MyQuery)
         End If
 
         If SQL_Select("SELECT x_pk FROM f_config WHERE x_poste = 'TOUS' AND x_cle = 'cfg' AND x_prop = 'k_synchrocip_fichier_date';").Rows.Count = 0 Then
             Dim MyQuery = "INSERT INTO f_config (x_poste, x_cle, x_prop, x_type, x_val, x_lib_tree, x_chp_type, x_chp_info, x_ordre) VALUES ('TOUS','cfg','k_synchrocip_fichier_date','C','0000-00-00 00:00:00','SynchroCIP\\Date fichier produit','reg','K', 911);"
-            Dim UCDReturnedCount = 0
-            SQL_Insert(MyQuery, UCDReturnedCount)
+            SQL_Insert(MyQuery)
         End If
 
     End Sub
