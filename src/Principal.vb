@@ -456,19 +456,10 @@ Module Principal
     End Function
 
     ''' <summary>
-    ''' Count -1 means no row count and -2 is a separate marker. Only the query and count are passed
-    ''' on to the logger.
+    ''' Count -1 means no row count and -2 is a separate marker. The query and count are passed on
+    ''' to the logger, which writes the marker.
     ''' </summary>
     Public Sub InfoSQL(Query As String, Optional Count As Int32 = -1)
-        Dim inf As String
-
-        If Count = -1 Then
-            inf = String.Format("{2} ({0}) {1}", "-)(-", Query, Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
-        ElseIf Count = -2 Then
-            inf = String.Format("{2} ({0}) {1}", "-##-", Query, Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
-        Else
-            inf = String.Format("{2} ({0}) {1}", Count.ToString("0000"), Query, Date.Now.ToString("yyyy-MM-dd HH:mm:ss"))
-        End If
         MyLog.InfoSQL(Query, Count)
 
     End Sub
