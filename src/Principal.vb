@@ -50,7 +50,7 @@ Module Principal
 
         Dim p_FileProduitsUCD As String = My.Settings.CheminExport
         Dim p_FolderOF As String = My.Settings.CheminBac
-        Dim MyDataLine(6) As String
+        Dim MyDataLine() As String
         Dim FileReaderProduitsUCD As StreamReader = Nothing
         Dim cReaderLine As StreamReader
         Dim dt As DataTable
@@ -316,7 +316,7 @@ Module Principal
         'FIN VACUUM RAPIDE
 
         'Controle si Version Zero activée
-        If CBool(My.Settings.VersionZero) Then
+        If My.Settings.VersionZero Then
             Try
                 ' Runs after the cleanup so the normalised '0' indexes are in place. A missing
                 ' export0.csv is logged as information and does not stop the run.
@@ -431,7 +431,6 @@ Module Principal
     ''' </summary>
     Public Function CipInsertOrUpdate(Cip As String, Ucd As String, IndexDossier As Integer, QteBoite As Integer, QteBlister As Integer, QtePass As Integer) As Boolean
 
-        Dim AffectedLines As Int32
         Dim sQuery As String
         Dim dtPK As DataTable
 
@@ -442,7 +441,7 @@ Module Principal
         If dtPK.Rows.Count = 0 Then
             'cip et ucd non present on ajoute
             sQuery = "INSERT INTO f_ucd_cip (x_ucd, x_cip, x_qt_blister, x_qt_boite, x_qt_pass, x_index_dossier, x_chrono, x_update, x_last_user) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, now(), now(), @p6)"
-            AffectedLines = SQL_ExecParams(sQuery, Ucd, Cip, QteBlister, QteBoite, QtePass, IndexDossier.ToString(), "SYNCHROCIP")
+            SQL_ExecParams(sQuery, Ucd, Cip, QteBlister, QteBoite, QtePass, IndexDossier.ToString(), "SYNCHROCIP")
 
         ElseIf dtPK.Rows(0)("x_ucd") <> Ucd Then
             'cip present mais ucd desynchro on update
