@@ -22,7 +22,7 @@ Module Principal
         End If
 
 
-            Dim str As New MySqlConnectionStringBuilder With {
+            Dim ConnBuilder As New MySqlConnectionStringBuilder With {
                 .Server = My.Settings.Serveur,
                 .Port = My.Settings.Port,
                 .Database = My.Settings.Base,
@@ -36,7 +36,7 @@ Module Principal
                 .AllowPublicKeyRetrieval = True
             }
             Try
-                gConn = New MySqlConnection(str.ToString)
+                gConn = New MySqlConnection(ConnBuilder.ToString)
                 gConn.Open()
             Catch ex As MySqlException
                 ' Wrapped so Main can catch a single exception type, log it and end the run.
