@@ -1,4 +1,4 @@
-''' <summary>The paths of a run that end it or change its course, and the parts that the jobs rest on.</summary>
+''' <summary>The paths of a run that end it or change its course, and the parts that a run rests on.</summary>
 Public Class RunTests
 
     <Fact>

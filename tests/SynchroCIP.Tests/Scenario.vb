@@ -1,6 +1,6 @@
 ''' <summary>
 ''' One run of Main on export files, scan folders and rows made for it; what it left is kept for the
-''' tests of each job.
+''' tests of ScenarioTests.
 ''' </summary>
 Public Class Scenario
 

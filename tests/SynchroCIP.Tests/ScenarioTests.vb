@@ -1,5 +1,5 @@
-''' <summary>Each job of a run of Main, on the scenario's files and rows.</summary>
-Public Class JobsTests
+''' <summary>What one run of Main does, on the scenario's files and rows.</summary>
+Public Class ScenarioTests
     Implements IClassFixture(Of Scenario)
 
     Private ReadOnly Run As Scenario
